@@ -1,0 +1,30 @@
+using Autodesk.AutoCAD.ApplicationServices.Core;
+using Autodesk.AutoCAD.Colors;
+using Autodesk.AutoCAD.Runtime;
+using Autodesk.AutoCAD.Geometry;
+using Autodesk.AutoCAD.DatabaseServices;
+using Autodesk.AutoCAD.EditorInput;
+using Autodesk.AutoCAD.GraphicsInterface;
+
+namespace Ixtevan.Weltavik.Approximation
+{
+    public static class ServiceClass
+    {
+        public static SelectionSet Select(string str)
+        {
+            Document ac_doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
+            Database ac_db = ac_doc.Database;
+            Editor ac_ed = ac_doc.Editor;
+
+            // The DXF start code filters by entity type name, so "POINT" keeps only point
+            // entities.
+            TypedValue[] ent_filter = new TypedValue[] { new TypedValue((int)DxfCode.Start, str) };
+            SelectionFilter filter_ent = new SelectionFilter(ent_filter);
+
+            PromptSelectionResult select_res = ac_ed.GetSelection(filter_ent);
+            // If the prompt is cancelled or nothing is selected, Value is null, and callers check
+            // for that.
+            return select_res.Value;  
+        }
+    }
+}
