@@ -4,7 +4,7 @@ using Autodesk.AutoCAD.Runtime;
 using Autodesk.AutoCAD.Geometry;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.EditorInput;
-using Autodesk.AutoCAD.GraphicsInterface;
+using System.Collections.Generic;
 
 namespace Ixtevan.Weltavik.Approximation
 {
@@ -25,6 +25,25 @@ namespace Ixtevan.Weltavik.Approximation
             // If the prompt is cancelled or nothing is selected, Value is null, and callers check
             // for that.
             return select_res.Value;  
+        }
+
+        /// <summary>
+        /// The positions of the selected POINT entities, in the order of the selection.
+        /// </summary>
+        public static List<Point2d> GetData(SelectionSet ss)
+        {
+            List<Point2d> data = new List<Point2d>();
+            Database ac_db = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database;
+            using (Transaction ts = ac_db.TransactionManager.StartTransaction())
+            {
+                foreach (ObjectId id in ss.GetObjectIds())
+                {
+                    DBPoint point = ts.GetObject(id, OpenMode.ForRead) as DBPoint;
+                    data.Add(new Point2d(point.Position.X, point.Position.Y));
+                }
+                ts.Commit();
+            }
+            return data;
         }
     }
 }
