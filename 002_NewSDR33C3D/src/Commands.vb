@@ -384,6 +384,8 @@ Public Class Commands
                     End If
                 End Using 'завершаем чтение SDR файла
 
+                ' Counted before the groups' earlier numbers are added to the lists.
+                Dim ptsImported As Integer = stationPtNumbers.Count + filePtNumbers.Count + userPtNumbers.Count + surveyPtNumbers.Count
                 'Выбираем группы точек
                 If stationPtNumbers.Count > 0 Then
                     Dim ptsGrIdStationPt As ObjectId = GetPointGroup(fullJobName, PointType.Station)
@@ -451,7 +453,7 @@ Public Class Commands
                 End If
 
                 app.ZoomExtents()
-                ed.WriteMessage(vbCrLf & "Завершено. Точек импортировано: " & (stationPtNumbers.Count + filePtNumbers.Count + userPtNumbers.Count + surveyPtNumbers.Count).ToString & ". ")
+                ed.WriteMessage(vbCrLf & "Завершено. Точек импортировано: " & ptsImported.ToString & ". ")
             End Using
         Catch ex As System.Exception
             ed.WriteMessage(vbCrLf & "Во время выполнения произошла ошибка. ")
@@ -561,6 +563,7 @@ Public Class Commands
         Dim pathArray = New String(0) {}
         Dim numFiles As Integer = 0
         Dim stationPtNumbers, filePtNumbers, userPtNumbers, surveyPtNumbers As New List(Of UInteger)
+        Dim ptsImported As Integer = 0
         Dim labelStyleId As ObjectId 'стиль подписи точек
         For Each port In SerialPort.GetPortNames 'получаем List(Of String) всех портов
             ReDim Preserve ports(portCount)
@@ -715,6 +718,8 @@ Public Class Commands
                             ElseIf pkrFileSave.StringResult = "YES" Then
                                 ' Files are parsed in the order they were received.
                                 For Each sdrFile In pathArray
+                                    ' Each file's groups take only that file's points.
+                                    stationPtNumbers.Clear() : filePtNumbers.Clear() : userPtNumbers.Clear() : surveyPtNumbers.Clear()
 
                                     'Инициируем переменные
                                     Dim isJobName As Boolean = False
@@ -920,6 +925,7 @@ Public Class Commands
                                         End If
                                     End Using 'завершаем чтение SDR файла
 
+                                    ptsImported += stationPtNumbers.Count + filePtNumbers.Count + userPtNumbers.Count + surveyPtNumbers.Count
                                     ' Group queries are rebuilt after each file, under that file's
                                     ' job name.
                                     If stationPtNumbers.Count > 0 Then
@@ -985,7 +991,7 @@ Public Class Commands
                                 Next
                                 ' Zooms once, after all files are imported.
                                 app.ZoomExtents()
-                                ed.WriteMessage(vbCrLf & "Завершено. Точек импортировано: " & (stationPtNumbers.Count + filePtNumbers.Count + userPtNumbers.Count + surveyPtNumbers.Count).ToString & ". ")
+                                ed.WriteMessage(vbCrLf & "Завершено. Точек импортировано: " & ptsImported.ToString & ". ")
                             End If
                         Else
                             ed.WriteMessage("Завершено. Файлов импортировано: 0. ")
