@@ -60,45 +60,43 @@ Friend Module TestDrawing
             .ToDictionary(Function(g) g.Name, Function(g) String.Join(",", g.GetPointNumbers.OrderBy(Function(n) n)))
     End Function
 
-    ''' <summary>
-    ''' Answers the next modal form as a user would once it shows: checks the option whose text is
-    ''' given (none for Cancel), picks the group in the list, and presses the button.
-    ''' </summary>
-    Friend Sub AnswerDialog(Optional choice As String = Nothing, Optional group As String = Nothing)
+    ''' <summary>Answers the next modal form once it shows, as a user would.</summary>
+    Private Sub WhenFormShows(answer As Action(Of Control.ControlCollection))
         Dim handler As EventHandler = Nothing
         handler = Sub()
                       Dim form = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible)
                       If form Is Nothing Then Return
                       RemoveHandler System.Windows.Forms.Application.Idle, handler
-                      Dim controls = form.Controls.Cast(Of Control)
-                      If choice IsNot Nothing Then
-                          controls.OfType(Of RadioButton).Single(Function(c) c.Text = choice).Checked = True
-                      End If
-                      If group IsNot Nothing Then
-                          controls.OfType(Of ComboBox).Single.SelectedItem = group
-                      End If
-                      controls.OfType(Of Button).Single(Function(c) c.Text = If(choice Is Nothing, "Отмена", "OK")).PerformClick()
+                      answer(form.Controls)
                   End Sub
         AddHandler System.Windows.Forms.Application.Idle, handler
     End Sub
 
     ''' <summary>
-    ''' Answers the next folder dialog as a user would: opens the home folder in its tree, picks
-    ''' the subfolder and presses OK.
+    ''' Answers the points dialog: checks the option whose text is given (none for Cancel), picks
+    ''' the group in the list, and presses the button.
     ''' </summary>
+    Friend Sub AnswerDialog(Optional choice As String = Nothing, Optional group As String = Nothing)
+        WhenFormShows(Sub(controls)
+                          If choice IsNot Nothing Then
+                              controls.OfType(Of RadioButton).Single(Function(c) c.Text = choice).Checked = True
+                          End If
+                          If group IsNot Nothing Then
+                              controls.OfType(Of ComboBox).Single.SelectedItem = group
+                          End If
+                          controls.OfType(Of Button).Single(Function(c) c.Text = If(choice Is Nothing, "Отмена", "OK")).PerformClick()
+                      End Sub)
+    End Sub
+
+    ''' <summary>Answers the folder dialog: opens the home folder in its tree, picks the subfolder and presses OK.</summary>
     Friend Sub AnswerFolderDialog(folderName As String)
-        Dim handler As EventHandler = Nothing
-        handler = Sub()
-                      Dim form = System.Windows.Forms.Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible)
-                      If form Is Nothing Then Return
-                      RemoveHandler System.Windows.Forms.Application.Idle, handler
-                      Dim tree = form.Controls.OfType(Of TreeView).Single
-                      Dim home = tree.Nodes(0).Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "Personal")
-                      home.Expand()
-                      tree.SelectedNode = home.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = folderName)
-                      form.Controls.OfType(Of Button).Single(Function(c) c.Text = "OK").PerformClick()
-                  End Sub
-        AddHandler System.Windows.Forms.Application.Idle, handler
+        WhenFormShows(Sub(controls)
+                          Dim tree = controls.OfType(Of TreeView).Single
+                          Dim home = tree.Nodes(0).Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = "Personal")
+                          home.Expand()
+                          tree.SelectedNode = home.Nodes.Cast(Of TreeNode).Single(Function(n) n.Text = folderName)
+                          controls.OfType(Of Button).Single(Function(c) c.Text = "OK").PerformClick()
+                      End Sub)
     End Sub
 
     ''' <summary>Starts the stand-in instrument at the other end of the default port.</summary>

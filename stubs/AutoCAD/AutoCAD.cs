@@ -220,7 +220,6 @@ namespace Autodesk.AutoCAD.EditorInput
     public class KeywordCollection : List<string>
     {
         public string Default { get; set; }
-        public new void Add(string keyword) => base.Add(keyword);
     }
 
     public class PromptKeywordOptions
