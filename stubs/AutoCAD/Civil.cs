@@ -30,7 +30,7 @@ namespace Autodesk.Civil.ApplicationServices
         internal CivilDocument(Database db)
         {
             CogoPoints = new CogoPointCollection(db);
-            PointGroups = new PointGroupCollection(db);
+            PointGroups = new PointGroupCollection(db, CogoPoints);
             Styles = new StylesRoot(db);
         }
 
@@ -137,10 +137,10 @@ namespace Autodesk.Civil.DatabaseServices
         private readonly Database db;
         private readonly CogoPointCollection points;
 
-        internal PointGroupCollection(Database db)
+        internal PointGroupCollection(Database db, CogoPointCollection points)
         {
             this.db = db;
-            points = new CogoPointCollection(db);
+            this.points = points;
             AllPointsPointGroupId = db.Add(new PointGroup("_All Points", points, true));
         }
 
