@@ -57,8 +57,9 @@ namespace Ixtevan.Weltavik.Approximation
             double b2 = (y_cube_avg + x_sq_y_avg - y_avg * (x_sq_avg + y_sq_avg)) * n_count;
 
             // Solves the 2x2 system for the centre by Cramer's rule; a12 stands in for both
-            // off-diagonal terms. If the points are collinear the determinant is zero and the
-            // division gives infinity or NaN.
+            // off-diagonal terms. If the points are collinear the determinant is zero and, as in
+            // CAP2, no circle is drawn.
+            if (a11 * a21 - a12 * a12 == 0) return;
             double A = (a12 * b2 - b1 * a21) / (a11 * a21 - a12 * a12);
             double B = (a12 * b1 - a11 * b2) / (a11 * a21 - a12 * a12);
 

@@ -34,9 +34,9 @@ Partial Public Class Commands
                 If cgPt.RawDescription = Nothing Then
                     nameDic.Add(cgPt.PointNumber, cgPt.PointNumber) 'если не имен и описания, то имя = номер
                 Else
-                    If OnlyDigits(cgPt.RawDescription) Then
+                    If OnlyDigits(cgPt.RawDescription) AndAlso UInteger.TryParse(cgPt.RawDescription, Nothing) Then
                         ' The digit string is converted to UInteger. "0042" is therefore written
-                        ' as name 42, and a value above 4294967295 throws OverflowException.
+                        ' as name 42; a value above 4294967295 is written as a description.
                         nameDic.Add(cgPt.PointNumber, cgPt.RawDescription) 'добавляем элемент в словарь номер - имя
                     Else
                         codeDic.Add(cgPt.PointNumber, cgPt.RawDescription) 'добавляем элемент в словарь номер - описание
@@ -168,7 +168,7 @@ Partial Public Class Commands
                 If cgPt.RawDescription = Nothing Then
                     nameDic.Add(cgPt.PointNumber, cgPt.PointNumber) 'если не имен и описания, то имя = номер
                 Else
-                    If OnlyDigits(cgPt.RawDescription) Then
+                    If OnlyDigits(cgPt.RawDescription) AndAlso UInteger.TryParse(cgPt.RawDescription, Nothing) Then
                         nameDic.Add(cgPt.PointNumber, cgPt.RawDescription) 'добавляем элемент в словарь номер - имя
                     Else
                         codeDic.Add(cgPt.PointNumber, cgPt.RawDescription) 'добавляем элемент в словарь номер - описание
@@ -302,6 +302,9 @@ Partial Public Class Commands
                     End If
                     errMsg = "*Прервано* COM-порт не ответил вовремя. "
                     Return False
+                Finally
+                    ' Any other error also releases the port before it reaches the caller.
+                    comPort.Close()
                 End Try
 
             Else

@@ -655,6 +655,9 @@ Public Class Commands
                                     ' The name is the job name, "_", and a timestamp to the
                                     ' minute, placed in the chosen folder.
                                     newFileName = fileDir & "\" & tmpTsName & "_" & Date.Now.ToString("yyyyMMddHHmm") & ".sdr" 'формируем имя файла
+                                    ' A second job of the same name in the same minute gets its file number
+                                    ' added, so it does not overwrite the first.
+                                    If Array.IndexOf(pathArray, newFileName) >= 0 Then newFileName = newFileName.Insert(newFileName.Length - 4, "_" & numFiles.ToString)
                                     ' Creates the file empty, or truncates an existing one, before
                                     ' the writer opens it.
                                     File.Create(newFileName).Dispose() 'Создаём и закрываем файл
@@ -696,6 +699,11 @@ Public Class Commands
                             End If
                             ed.WriteMessage(vbCrLf & "*Прервано* COM-порт не ответил вовремя. ")
                             Exit Sub
+                        Finally
+                            ' However the transfer ends, the port is released and the open job
+                            ' file keeps the lines it has received.
+                            comPort.Close()
+                            If sw IsNot Nothing Then sw.Close()
                         End Try
 
                         ' Nothing is imported unless at least one job file was saved.
