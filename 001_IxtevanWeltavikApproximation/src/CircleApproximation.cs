@@ -59,9 +59,10 @@ namespace Ixtevan.Weltavik.Approximation
             // Solves the 2x2 system for the centre by Cramer's rule; a12 stands in for both
             // off-diagonal terms. If the points are collinear the determinant is zero and, as in
             // CAP2, no circle is drawn.
-            if (a11 * a21 - a12 * a12 == 0) return;
-            double A = (a12 * b2 - b1 * a21) / (a11 * a21 - a12 * a12);
-            double B = (a12 * b1 - a11 * b2) / (a11 * a21 - a12 * a12);
+            double det = a11 * a21 - a12 * a12;
+            if (det == 0) return;
+            double A = (a12 * b2 - b1 * a21) / det;
+            double B = (a12 * b1 - a11 * b2) / det;
 
             // The radius is the square root of the mean squared distance from each point to the
             // centre (A, B).

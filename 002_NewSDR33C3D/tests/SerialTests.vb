@@ -48,18 +48,15 @@ Public Class SerialTests
     Public Sub SdrImportComStopsWhenTheLineFallsSilentAndKeepsWhatArrived()
         Dim folder = Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "sdr-test-timeout"))
         ' A cable that carries one job without the closing ETX line, then stays silent.
-        Dim cable = Process.Start("socat", "PTY,link=/dev/ttyUSB0,raw,echo=0,wait-slave,pty-interval=0.1 SYSTEM:""cat " & WriteFile(Job("ROAD")) & "; sleep 20""")
-        While Not File.Exists("/dev/ttyUSB0")
-            Threading.Thread.Sleep(100)
-        End While
+        Dim silentCable = Cable("socat", "PTY,link=/dev/ttyUSB0,raw,echo=0,wait-slave,pty-interval=0.1 SYSTEM:""cat " & WriteFile(Job("ROAD")) & "; sleep 20""")
         Try
             Open()
             AnswerFolderDialog(folder.Name)
             Assert.Contains("COM-порт не ответил вовремя.", TypeLines("SDRIMPORTCOM", "/dev/ttyUSB0"))
             Assert.EndsWith(Job("ROAD").Last & vbCr, File.ReadAllText(folder.GetFiles.Single.FullName))
         Finally
-            Process.Start("kill", cable.Id.ToString).WaitForExit()
-            cable.WaitForExit()
+            Process.Start("kill", silentCable.Id.ToString).WaitForExit()
+            silentCable.WaitForExit()
             folder.Delete(True)
         End Try
     End Sub

@@ -102,7 +102,12 @@ Friend Module TestDrawing
     ''' <summary>Starts the stand-in instrument at the other end of the default port.</summary>
     Friend Function Instrument(mode As String, file As String) As Process
         Dim script = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/serial/instrument.sh")
-        Dim started = Process.Start("sh", script & " " & mode & " " & file)
+        Return Cable("sh", script & " " & mode & " " & file)
+    End Function
+
+    ''' <summary>Starts a program that links the default port, and waits until the link is there.</summary>
+    Friend Function Cable(program As String, arguments As String) As Process
+        Dim started = Process.Start(program, arguments)
         While Not IO.File.Exists("/dev/ttyUSB0")
             Threading.Thread.Sleep(100)
         End While
