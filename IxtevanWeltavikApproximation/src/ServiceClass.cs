@@ -13,7 +13,6 @@ namespace Ixtevan.Weltavik.Approximation
         public static SelectionSet Select(string str)
         {
             Document ac_doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
-            Database ac_db = ac_doc.Database;
             Editor ac_ed = ac_doc.Editor;
 
             // The DXF start code filters by entity type name, so "POINT" keeps only point

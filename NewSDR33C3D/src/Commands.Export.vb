@@ -17,8 +17,7 @@ Partial Public Class Commands
     ''' or all digits come first, ordered by that number. The rest follow, ordered by description.
     ''' </summary>
     Friend Shared Sub SavePointsToFile(ptNumbers As List(Of UInteger))
-        Dim ptsCount = ptNumbers.Count
-        ed.WriteMessage(vbCrLf & "Всего точек для экспорта: " & ptsCount.ToString)
+        ed.WriteMessage(vbCrLf & "Всего точек для экспорта: " & ptNumbers.Count.ToString)
 
         Dim nameDic As New Dictionary(Of UInteger, UInteger) 'словарь номер - имя
         Dim codeDic As New Dictionary(Of UInteger, String) 'словарь номер - код
@@ -68,7 +67,7 @@ Partial Public Class Commands
         Dim ptsSaved As UInteger = 0, ptsErrors As UInteger = 0
         Dim eih, nih, zih, pointName As String 'Считываемые строки
         If resDialog = System.Windows.Forms.DialogResult.OK Then 'Получаем имя и путь к импортируемому файлу
-            fileName = saveDialog.Filename.ToString
+            fileName = saveDialog.Filename
             My.Settings.ExportFromCivil3DPath = fileName
             My.Settings.Save()
         Else
@@ -97,49 +96,49 @@ Partial Public Class Commands
                     ' the 16-character field skips the point: 123456789012.345 fits exactly, but
                     ' one more integer digit or a minus sign on it does not.
                     eih = cgPt.Easting.ToString("F3", CultureInfo.InvariantCulture)
-                    If Len(eih) > 16 Then
-                        ptsErrors += CUInt(1)
+                    If Len(eih) > length Then
+                        ptsErrors += 1
                         ' The read-only transaction is disposed without Commit, which loses
                         ' nothing.
                         Continue For
                     Else
-                        eih = eih.PadRight(16)
+                        eih = eih.PadRight(length)
                     End If
 
                     nih = cgPt.Northing.ToString("F3", CultureInfo.InvariantCulture)
-                    If Len(nih) > 16 Then
-                        ptsErrors += CUInt(1)
+                    If Len(nih) > length Then
+                        ptsErrors += 1
                         Continue For
                     Else
-                        nih = nih.PadRight(16)
+                        nih = nih.PadRight(length)
                     End If
 
                     ' A missing elevation is written as 16 blanks. The importer's CDbl fails on
                     ' them and sets NaN again.
                     If Double.IsNaN(cgPt.Elevation) = True Then
                         zih = " "
-                        zih = zih.PadRight(16)
+                        zih = zih.PadRight(length)
                     Else
                         zih = cgPt.Elevation.ToString("F3", CultureInfo.InvariantCulture)
-                        If Len(zih) > 16 Then
-                            ptsErrors += CUInt(1)
+                        If Len(zih) > length Then
+                            ptsErrors += 1
                             Continue For
                         Else
-                            zih = zih.PadRight(16)
+                            zih = zih.PadRight(length)
                         End If
                     End If
 
-                    If Len(resultDic(num)) > 16 Then
-                        ptsErrors += CUInt(1)
+                    If Len(resultDic(num)) > length Then
+                        ptsErrors += 1
                         Continue For
                     Else
                         ' Right-aligned in the 16-character name field and upper-cased.
-                        pointName = resultDic(num).PadLeft(16).ToUpper
+                        pointName = resultDic(num).PadLeft(length).ToUpper
                     End If
 
                     'Создаём строку пункта
                     sw.WriteLine((filePt & pointName & nih & eih & zih).PadRight(84))
-                    ptsSaved += CUInt(1)
+                    ptsSaved += 1
 
                     tran.Commit()
                 End Using
@@ -155,8 +154,7 @@ Partial Public Class Commands
     ''' False with errMsg set when there is no port, the prompt is cancelled or a write times out.
     ''' </summary>
     Friend Shared Function SendPointsToPort(ptNumbers As List(Of UInteger), ByRef errMsg As String) As Boolean
-        Dim ptsCount = ptNumbers.Count
-        ed.WriteMessage(vbCrLf & "Всего точек для экспорта: " & ptsCount.ToString)
+        ed.WriteMessage(vbCrLf & "Всего точек для экспорта: " & ptNumbers.Count.ToString)
 
         Dim nameDic As New Dictionary(Of UInteger, UInteger) 'словарь номер - имя
         Dim codeDic As New Dictionary(Of UInteger, String) 'словарь номер - код
@@ -248,45 +246,45 @@ Partial Public Class Commands
                             Dim cgPt As CogoPoint = cgPtId.GetObject(OpenMode.ForRead)
 
                             eih = cgPt.Easting.ToString("F3", CultureInfo.InvariantCulture)
-                            If Len(eih) > 16 Then
-                                ptsErrors += CUInt(1)
+                            If Len(eih) > length Then
+                                ptsErrors += 1
                                 Continue For
                             Else
-                                eih = eih.PadRight(16)
+                                eih = eih.PadRight(length)
                             End If
 
                             nih = cgPt.Northing.ToString("F3", CultureInfo.InvariantCulture)
-                            If Len(nih) > 16 Then
-                                ptsErrors += CUInt(1)
+                            If Len(nih) > length Then
+                                ptsErrors += 1
                                 Continue For
                             Else
-                                nih = nih.PadRight(16)
+                                nih = nih.PadRight(length)
                             End If
 
                             If Double.IsNaN(cgPt.Elevation) = True Then
                                 zih = " "
-                                zih = zih.PadRight(16)
+                                zih = zih.PadRight(length)
                             Else
                                 zih = cgPt.Elevation.ToString("F3", CultureInfo.InvariantCulture)
-                                If Len(zih) > 16 Then
-                                    ptsErrors += CUInt(1)
+                                If Len(zih) > length Then
+                                    ptsErrors += 1
                                     Continue For
                                 Else
-                                    zih = zih.PadRight(16)
+                                    zih = zih.PadRight(length)
                                 End If
                             End If
 
-                            If Len(resultDic(num)) > 16 Then
-                                ptsErrors += CUInt(1)
+                            If Len(resultDic(num)) > length Then
+                                ptsErrors += 1
                                 Continue For
                             Else
                                 ' Unlike the file export, the name keeps its case.
-                                pointName = resultDic(num).PadLeft(16)
+                                pointName = resultDic(num).PadLeft(length)
                             End If
 
                             'Создаём строку пункта
                             comPort.WriteLine(filePt & pointName & nih & eih & zih & "                ")
-                            ptsSaved += CUInt(1)
+                            ptsSaved += 1
 
                         Next
                         tran.Commit()

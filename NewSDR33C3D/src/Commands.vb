@@ -117,7 +117,7 @@ Public Class Commands
 
         'Инициируем переменные
         Dim fileName As String = Nothing 'имя файла SDR
-        Dim curLayerName As String = Nothing 'имя текущего слоя
+        Dim rawPtCode As String = Nothing 'код съёмочной точки
         Dim isJobName As Boolean = False
         Dim fullJobName As String = Nothing
         Dim labelStyleId As ObjectId 'стиль подписи точек
@@ -125,8 +125,6 @@ Public Class Commands
         'Получаем имя и путь к импортируемому файлу
         Dim openDialog = New Autodesk.AutoCAD.Windows.OpenFileDialog("Открыть", fileName, "sdr", "", Autodesk.AutoCAD.Windows.OpenFileDialog.OpenFileDialogFlags.Default)
         Dim resDialog As DialogResult = openDialog.ShowDialog
-        fullJobName = Nothing
-        isJobName = False
         ' One list per record type. Each list becomes the IncludeNumbers query of its own point
         ' group.
         Dim stationPtNumbers As New List(Of UInteger)
@@ -134,7 +132,7 @@ Public Class Commands
         Dim userPtNumbers As New List(Of UInteger)
         Dim surveyPtNumbers As New List(Of UInteger)
         If resDialog = Windows.Forms.DialogResult.OK Then
-            fileName = openDialog.Filename.ToString
+            fileName = openDialog.Filename
         Else
             ed.WriteMessage(vbCrLf & "Прервано. ")
             Exit Sub
@@ -149,7 +147,7 @@ Public Class Commands
                 Using sr = New StreamReader(fileName)
                     ' l counts every physical line, blank ones included, so the header must be the
                     ' very first line of the file.
-                    Dim line, jobTnB As String, l As Integer = 0
+                    Dim line, ptName As String, l As Integer = 0
                     Dim xPosDbl, yPosDbl, zPosDbl As Double
                     While Not sr.EndOfStream
                         l += 1
@@ -192,21 +190,21 @@ Public Class Commands
                             If line.Substring(0, 4) = tsJob OrElse line.Substring(0, 4) = pcJob Then
                                 ' The job name field is 12 characters. It prefixes every group
                                 ' name made by GetPointGroup.
-                                fullJobName = Trim(line.Substring(4, 12))
+                                fullJobName = Trim(line.Substring(namePos, 12))
                                 isJobName = True
                             End If
                         Else
                             ' Tags other than the four point types are skipped.
                             Select Case line.Substring(0, 4)
                                 Case stationPt 'Чтение свойств станций 02TP
-                                    jobTnB = Trim(line.Substring(4, 16)) 'запоминаем Trim(имя станции)
+                                    ptName = Trim(line.Substring(namePos, length)) 'запоминаем Trim(имя станции)
                                     ' A field that CDbl cannot parse raises InvalidCastException,
                                     ' and the record is dropped. A line too short for the field
                                     ' raises ArgumentOutOfRangeException instead, which is not
                                     ' caught here and aborts the import.
                                     Try
-                                        xPosDbl = CDbl(Trim(line.Substring(xPos, 16))) 'запоминаем станции X
-                                        yPosDbl = CDbl(Trim(line.Substring(yPos, 16))) 'запоминаем станции Y
+                                        xPosDbl = CDbl(Trim(line.Substring(xPos, length))) 'запоминаем станции X
+                                        yPosDbl = CDbl(Trim(line.Substring(yPos, length))) 'запоминаем станции Y
                                         eih = -1
                                     Catch ex As InvalidCastException
                                         eih = 0
@@ -214,12 +212,12 @@ Public Class Commands
                                     Try
                                         ' Elevation is parsed separately, so a blank elevation
                                         ' still yields a point, just without a height.
-                                        zPosDbl = CDbl(Trim(line.Substring(zPos, 16))) 'запоминаем станции Z
+                                        zPosDbl = CDbl(Trim(line.Substring(zPos, length))) 'запоминаем станции Z
                                         z = -1
                                     Catch ex As InvalidCastException
                                         z = 0
                                     End Try
-                                    Dim rawDesc As String = Trim(line.Substring(stCodePos, 16))
+                                    Dim rawDesc As String = Trim(line.Substring(stCodePos, length))
 
                                     ' A station without both plan coordinates creates no point.
                                     If eih = -1 Then
@@ -232,7 +230,7 @@ Public Class Commands
                                             objId = CgptColl.Add(New Point3d(xPosDbl, yPosDbl, 0), True)
                                             Dim cgPt As CogoPoint = objId.GetObject(OpenMode.ForWrite)
                                             If z = -1 Then
-                                                cgPt.Elevation = CDbl(Trim(line.Substring(zPos, 16)))
+                                                cgPt.Elevation = CDbl(Trim(line.Substring(zPos, length)))
                                             Else
                                                 ' NaN leaves the point without an elevation. The
                                                 ' exporters write 16 blanks for it, which read back
@@ -241,13 +239,13 @@ Public Class Commands
                                             End If
 
                                             If rawDesc.Length = 0 Then
-                                                cgPt.RawDescription = jobTnB.ToUpper 'имя станции остаётся RawName
+                                                cgPt.RawDescription = ptName.ToUpper 'имя станции остаётся RawName
                                             Else
                                                 ' E.g. code "tr" and station "st1" give "TR_ST1".
                                                 ' Such text is not all digits, so the exporters send
                                                 ' it as the point name and skip the point if it is
                                                 ' longer than 16 characters.
-                                                cgPt.RawDescription = (rawDesc & "_" & jobTnB).ToUpper 'RawDescription = имяКодаТочки_имяСтанции
+                                                cgPt.RawDescription = (rawDesc & "_" & ptName).ToUpper 'RawDescription = имяКодаТочки_имяСтанции
                                             End If
                                             cgPt.LabelStyleId = labelStyleId
                                             ' The number assigned by Civil 3D is kept for the
@@ -261,16 +259,16 @@ Public Class Commands
                                     ' the setting is on. Otherwise these lines are skipped
                                     ' entirely.
                                     If My.Settings.ImportAllTypesOfPoints = True Then
-                                        jobTnB = Trim(line.Substring(4, 16)) 'запоминаем Trim имя файла на ПК
+                                        ptName = Trim(line.Substring(namePos, length)) 'запоминаем Trim имя файла на ПК
                                         Try
-                                            xPosDbl = CDbl(Trim(line.Substring(xPos, 16))) 'запоминаем станции X
-                                            yPosDbl = CDbl(Trim(line.Substring(yPos, 16))) 'запоминаем станции Y
+                                            xPosDbl = CDbl(Trim(line.Substring(xPos, length))) 'запоминаем станции X
+                                            yPosDbl = CDbl(Trim(line.Substring(yPos, length))) 'запоминаем станции Y
                                             n = -1
                                         Catch ex As InvalidCastException
                                             n = 0
                                         End Try
                                         Try
-                                            zPosDbl = CDbl(Trim(line.Substring(zPos, 16))) 'запоминаем станции Z
+                                            zPosDbl = CDbl(Trim(line.Substring(zPos, length))) 'запоминаем станции Z
                                             z = -1
                                         Catch ex As InvalidCastException
                                             z = 0
@@ -282,14 +280,14 @@ Public Class Commands
                                                 objId = CgptColl.Add(New Point3d(xPosDbl, yPosDbl, 0), True)
                                                 Dim cgPt As CogoPoint = objId.GetObject(OpenMode.ForWrite)
                                                 If z = -1 Then
-                                                    cgPt.Elevation = CDbl(Trim(line.Substring(zPos, 16)))
+                                                    cgPt.Elevation = CDbl(Trim(line.Substring(zPos, length)))
                                                 Else
                                                     cgPt.Elevation = Double.NaN
                                                 End If
 
                                                 ' Only the name is stored, because these records
                                                 ' carry no code.
-                                                cgPt.RawDescription = jobTnB.ToUpper 'RawDescription = имяКодаТочки_имяСтанции
+                                                cgPt.RawDescription = ptName.ToUpper 'RawDescription = имяКодаТочки_имяСтанции
                                                 cgPt.LabelStyleId = labelStyleId
                                                 filePtNumbers.Add(cgPt.PointNumber)
                                                 trans4.Commit()
@@ -298,16 +296,16 @@ Public Class Commands
                                     End If
                                 Case userPt
                                     If My.Settings.ImportAllTypesOfPoints = True Then
-                                        jobTnB = Trim(line.Substring(4, 16)) 'запоминаем Trim имя файла на ПК
+                                        ptName = Trim(line.Substring(namePos, length)) 'запоминаем Trim имя файла на ПК
                                         Try
-                                            xPosDbl = CDbl(Trim(line.Substring(xPos, 16))) 'запоминаем станции X
-                                            yPosDbl = CDbl(Trim(line.Substring(yPos, 16))) 'запоминаем станции Y
+                                            xPosDbl = CDbl(Trim(line.Substring(xPos, length))) 'запоминаем станции X
+                                            yPosDbl = CDbl(Trim(line.Substring(yPos, length))) 'запоминаем станции Y
                                             e = -1
                                         Catch ex As InvalidCastException
                                             e = 0
                                         End Try
                                         Try
-                                            zPosDbl = CDbl(Trim(line.Substring(zPos, 16))) 'запоминаем станции Z
+                                            zPosDbl = CDbl(Trim(line.Substring(zPos, length))) 'запоминаем станции Z
                                             z = -1
                                         Catch ex As InvalidCastException
                                             z = 0
@@ -319,12 +317,12 @@ Public Class Commands
                                                 objId = CgptColl.Add(New Point3d(xPosDbl, yPosDbl, 0), True)
                                                 Dim cgPt As CogoPoint = objId.GetObject(OpenMode.ForWrite)
                                                 If z = -1 Then
-                                                    cgPt.Elevation = CDbl(Trim(line.Substring(zPos, 16)))
+                                                    cgPt.Elevation = CDbl(Trim(line.Substring(zPos, length)))
                                                 Else
                                                     cgPt.Elevation = Double.NaN
                                                 End If
 
-                                                cgPt.RawDescription = jobTnB.ToUpper 'RawDescription = имяКодаТочки_имяСтанции
+                                                cgPt.RawDescription = ptName.ToUpper 'RawDescription = имяКодаТочки_имяСтанции
                                                 cgPt.LabelStyleId = labelStyleId
                                                 userPtNumbers.Add(cgPt.PointNumber)
                                                 trans4.Commit()
@@ -332,23 +330,21 @@ Public Class Commands
                                         End If
                                     End If
                                 Case surveyPt 'Чтение базавых точек
-                                    jobTnB = Trim(line.Substring(4, 16)) 'запоминаем имя точки
+                                    ptName = Trim(line.Substring(namePos, length)) 'запоминаем имя точки
                                     Try
-                                        xPosDbl = CDbl(Trim(line.Substring(xPos, 16))) 'запоминаем базовой точки X
-                                        yPosDbl = CDbl(Trim(line.Substring(yPos, 16))) 'запоминаем базовой точки Y
+                                        xPosDbl = CDbl(Trim(line.Substring(xPos, length))) 'запоминаем базовой точки X
+                                        yPosDbl = CDbl(Trim(line.Substring(yPos, length))) 'запоминаем базовой точки Y
                                         eih = -1
                                     Catch ex As InvalidCastException
                                         eih = 0
                                     End Try
                                     Try
-                                        zPosDbl = CDbl(Trim(line.Substring(zPos, 16))) 'запоминаем базовой точки Z
+                                        zPosDbl = CDbl(Trim(line.Substring(zPos, length))) 'запоминаем базовой точки Z
                                         z = -1
                                     Catch ex As InvalidCastException
                                         z = 0
                                     End Try
-                                    ' Despite the variable name, this holds the survey point's
-                                    ' code.
-                                    curLayerName = Trim(line.Substring(ptCodePos, 16)) 'запоминаем имя кода базовой точки
+                                    rawPtCode = Trim(line.Substring(ptCodePos, length)) 'запоминаем имя кода базовой точки
 
                                     'Create a the point 
                                     If eih = -1 Then
@@ -358,15 +354,15 @@ Public Class Commands
                                             objId = CgptColl.Add(New Point3d(xPosDbl, yPosDbl, 0), True)
                                             Dim cgPt As CogoPoint = objId.GetObject(OpenMode.ForWrite)
                                             If z = -1 Then
-                                                cgPt.Elevation = CDbl(Trim(line.Substring(zPos, 16)))
+                                                cgPt.Elevation = CDbl(Trim(line.Substring(zPos, length)))
                                             Else
                                                 cgPt.Elevation = Double.NaN
                                             End If
 
-                                            If curLayerName.Length = 0 Then
-                                                cgPt.RawDescription = jobTnB.ToUpper 'имя точки остаётся RawName
+                                            If rawPtCode.Length = 0 Then
+                                                cgPt.RawDescription = ptName.ToUpper 'имя точки остаётся RawName
                                             Else
-                                                cgPt.RawDescription = (curLayerName & "_" & jobTnB).ToUpper 'RawDescription = имяКодаТочки_имяСтанции
+                                                cgPt.RawDescription = (rawPtCode & "_" & ptName).ToUpper 'RawDescription = имяКодаТочки_имяСтанции
                                             End If
                                             cgPt.LabelStyleId = labelStyleId
                                             surveyPtNumbers.Add(cgPt.PointNumber)
@@ -422,9 +418,9 @@ Public Class Commands
                     End Using
                 End If
                 If userPtNumbers.Count > 0 Then
-                    Dim ptsGrIdStationPt As ObjectId = GetPointGroup(fullJobName, PointType.UserInput)
+                    Dim ptsGrIdUserPt As ObjectId = GetPointGroup(fullJobName, PointType.UserInput)
                     Using tran As Transaction = db.TransactionManager.StartTransaction
-                        Dim userPtsGroup As PointGroup = ptsGrIdStationPt.GetObject(OpenMode.ForRead)
+                        Dim userPtsGroup As PointGroup = ptsGrIdUserPt.GetObject(OpenMode.ForRead)
                         userPtNumbers.AddRange(userPtsGroup.GetPointNumbers.ToList)
                         Dim userPtsGroupStr As String = EnumerationToRanges(userPtNumbers)
                         Dim valUserQuery As New StandardPointGroupQuery With {.IncludeNumbers = userPtsGroupStr}
@@ -442,10 +438,10 @@ Public Class Commands
                         Dim svPtsGroup As PointGroup = ptsGrIdSurveyPt.GetObject(OpenMode.ForRead)
                         surveyPtNumbers.AddRange(svPtsGroup.GetPointNumbers.ToList)
                         Dim svPtsGroupStr As String = EnumerationToRanges(surveyPtNumbers)
-                        Dim valSurveyPtsQuety As New StandardPointGroupQuery With {.IncludeNumbers = svPtsGroupStr}
+                        Dim valSurveyPtsQuery As New StandardPointGroupQuery With {.IncludeNumbers = svPtsGroupStr}
                         With svPtsGroup
                             .UpgradeOpen()
-                            .SetQuery(valSurveyPtsQuety)
+                            .SetQuery(valSurveyPtsQuery)
                             .Update()
                         End With
                         tran.Commit()
@@ -480,7 +476,6 @@ Public Class Commands
         ptGroupName = Nothing 'перед запуском процедуры
         Dim msgText As String = Nothing
         Dim selectedPoints As List(Of UInteger) = Nothing 'выбранные точки
-        Dim allPointsGroupId As UInteger = 0
         Try
             Using doc.LockDocument
                 If civilDoc.CogoPoints.Count = 0 Then
@@ -494,8 +489,8 @@ Public Class Commands
 
                 ' The name of the all-points group is handed to the dialog through allPtsGrName.
                 Using tran As Transaction = db.TransactionManager.StartTransaction
-                    Dim alPt As PointGroup = civilDoc.PointGroups.AllPointsPointGroupId.GetObject(OpenMode.ForRead)
-                    allPtsGrName = alPt.Name
+                    Dim allPtsGroup As PointGroup = civilDoc.PointGroups.AllPointsPointGroupId.GetObject(OpenMode.ForRead)
+                    allPtsGrName = allPtsGroup.Name
                     tran.Commit()
                 End Using
 
@@ -603,13 +598,13 @@ Public Class Commands
 
                         'Запрашиваем папку для сохранения SDR-файлов. Если нажали "Отмена", то прерыываем программу.
                         Dim fileDir As String = Nothing
-                        Dim folderBrowserDialog1 As New FolderBrowserDialog With {.ShowNewFolderButton = True, .Description = "Укажите папку для сохранения файлов."}
-                        Dim resFolder = folderBrowserDialog1.ShowDialog
+                        Dim folderDialog As New FolderBrowserDialog With {.ShowNewFolderButton = True, .Description = "Укажите папку для сохранения файлов."}
+                        Dim resFolder = folderDialog.ShowDialog
                         If resFolder = Windows.Forms.DialogResult.Cancel Then
                             ed.WriteMessage(vbCrLf & "*Прервано* ")
                             Exit Sub
                         Else
-                            fileDir = folderBrowserDialog1.SelectedPath.ToString
+                            fileDir = folderDialog.SelectedPath
                         End If
 
                         'Создаём строковые переменные
@@ -646,7 +641,7 @@ Public Class Commands
                                     If newFileName <> Nothing Then 'Проверяем файл открыт?
                                         sw.Close() 'закрываем файл
                                     End If
-                                    tmpTsName = Trim(tmpStr.Substring(4, 12)) 'извлекаем имя контроллера из строки
+                                    tmpTsName = Trim(tmpStr.Substring(namePos, 12)) 'извлекаем имя контроллера из строки
                                     ' The 12-character job name becomes part of the file name, so
                                     ' characters that are not allowed in file names become "_".
                                     For Each invalidChar As Char In Path.GetInvalidFileNameChars 'заменяем недопустимые в имени файла символы
@@ -735,7 +730,7 @@ Public Class Commands
                                     'Получаем имя и путь к импортируемому файлу
                                     Dim eih, n, e, z As Double 'Переменные для определения является ли точка непустой
                                     Using sr = New StreamReader(sdrFile)
-                                        Dim line, jobTnB As String, l As Integer = 0
+                                        Dim line, ptName As String, l As Integer = 0
                                         Dim xPosDbl, yPosDbl, zPosDbl As Double
                                         While Not sr.EndOfStream
                                             l += 1
@@ -769,27 +764,27 @@ Public Class Commands
                                             End If
                                             If isJobName = False Then
                                                 If line.Substring(0, 4) = tsJob OrElse line.Substring(0, 4) = pcJob Then
-                                                    fullJobName = Trim(line.Substring(4, 12)) 'запоминаем имя работы
+                                                    fullJobName = Trim(line.Substring(namePos, 12)) 'запоминаем имя работы
                                                     isJobName = True
                                                 End If
                                             Else
                                                 Select Case line.Substring(0, 4)
                                                     Case stationPt 'Чтение свойств станций 02TP
-                                                        jobTnB = Trim(line.Substring(4, 16)) 'запоминаем Trim(имя станции)
+                                                        ptName = Trim(line.Substring(namePos, length)) 'запоминаем Trim(имя станции)
                                                         Try
-                                                            xPosDbl = CDbl(Trim(line.Substring(xPos, 16))) 'запоминаем станции X
-                                                            yPosDbl = CDbl(Trim(line.Substring(yPos, 16))) 'запоминаем станции Y
+                                                            xPosDbl = CDbl(Trim(line.Substring(xPos, length))) 'запоминаем станции X
+                                                            yPosDbl = CDbl(Trim(line.Substring(yPos, length))) 'запоминаем станции Y
                                                             eih = -1
                                                         Catch ex As InvalidCastException
                                                             eih = 0
                                                         End Try
                                                         Try
-                                                            zPosDbl = CDbl(Trim(line.Substring(zPos, 16))) 'запоминаем станции Z
+                                                            zPosDbl = CDbl(Trim(line.Substring(zPos, length))) 'запоминаем станции Z
                                                             z = -1
                                                         Catch ex As InvalidCastException
                                                             z = 0
                                                         End Try
-                                                        Dim rawDesc As String = Trim(line.Substring(stCodePos, 16))
+                                                        Dim rawDesc As String = Trim(line.Substring(stCodePos, length))
 
                                                         If eih = -1 Then
                                                             Using trans1 As Transaction = db.TransactionManager.StartTransaction
@@ -798,15 +793,15 @@ Public Class Commands
                                                                 objId = CgptColl.Add(New Point3d(xPosDbl, yPosDbl, 0), True)
                                                                 Dim cgPt As CogoPoint = objId.GetObject(OpenMode.ForWrite)
                                                                 If z = -1 Then
-                                                                    cgPt.Elevation = CDbl(Trim(line.Substring(zPos, 16)))
+                                                                    cgPt.Elevation = CDbl(Trim(line.Substring(zPos, length)))
                                                                 Else
                                                                     cgPt.Elevation = Double.NaN
                                                                 End If
 
                                                                 If rawDesc.Length = 0 Then
-                                                                    cgPt.RawDescription = jobTnB.ToUpper 'имя станции остаётся RawName
+                                                                    cgPt.RawDescription = ptName.ToUpper 'имя станции остаётся RawName
                                                                 Else
-                                                                    cgPt.RawDescription = (rawDesc & "_" & jobTnB).ToUpper 'RawDescription = имяКодаТочки_имяСтанции
+                                                                    cgPt.RawDescription = (rawDesc & "_" & ptName).ToUpper 'RawDescription = имяКодаТочки_имяСтанции
                                                                 End If
                                                                 cgPt.LabelStyleId = labelStyleId
                                                                 stationPtNumbers.Add(cgPt.PointNumber)
@@ -815,16 +810,16 @@ Public Class Commands
                                                         End If
                                                     Case filePt
                                                         If My.Settings.ImportAllTypesOfPoints = True Then
-                                                            jobTnB = Trim(line.Substring(4, 16)) 'запоминаем Trim имя файла на ПК
+                                                            ptName = Trim(line.Substring(namePos, length)) 'запоминаем Trim имя файла на ПК
                                                             Try
-                                                                xPosDbl = CDbl(Trim(line.Substring(xPos, 16))) 'запоминаем точки X
-                                                                yPosDbl = CDbl(Trim(line.Substring(yPos, 16))) 'запоминаем точки Y
+                                                                xPosDbl = CDbl(Trim(line.Substring(xPos, length))) 'запоминаем точки X
+                                                                yPosDbl = CDbl(Trim(line.Substring(yPos, length))) 'запоминаем точки Y
                                                                 n = -1
                                                             Catch ex As InvalidCastException
                                                                 n = 0
                                                             End Try
                                                             Try
-                                                                zPosDbl = CDbl(Trim(line.Substring(zPos, 16))) 'запоминаем точки Z
+                                                                zPosDbl = CDbl(Trim(line.Substring(zPos, length))) 'запоминаем точки Z
                                                                 z = -1
                                                             Catch ex As InvalidCastException
                                                                 z = 0
@@ -836,12 +831,12 @@ Public Class Commands
                                                                     objId = CgptColl.Add(New Point3d(xPosDbl, yPosDbl, 0), True)
                                                                     Dim cgPt As CogoPoint = objId.GetObject(OpenMode.ForWrite)
                                                                     If z = -1 Then
-                                                                        cgPt.Elevation = CDbl(Trim(line.Substring(zPos, 16)))
+                                                                        cgPt.Elevation = CDbl(Trim(line.Substring(zPos, length)))
                                                                     Else
                                                                         cgPt.Elevation = Double.NaN
                                                                     End If
 
-                                                                    cgPt.RawDescription = jobTnB.ToUpper 'RawDescription = имяКодаТочки_имяСтанции
+                                                                    cgPt.RawDescription = ptName.ToUpper 'RawDescription = имяКодаТочки_имяСтанции
                                                                     cgPt.LabelStyleId = labelStyleId
                                                                     filePtNumbers.Add(cgPt.PointNumber)
                                                                     trans4.Commit()
@@ -850,16 +845,16 @@ Public Class Commands
                                                         End If
                                                     Case userPt
                                                         If My.Settings.ImportAllTypesOfPoints = True Then
-                                                            jobTnB = Trim(line.Substring(4, 16)) 'запоминаем Trim имя файла на ПК
+                                                            ptName = Trim(line.Substring(namePos, length)) 'запоминаем Trim имя файла на ПК
                                                             Try
-                                                                xPosDbl = CDbl(Trim(line.Substring(xPos, 16))) 'запоминаем точки X
-                                                                yPosDbl = CDbl(Trim(line.Substring(yPos, 16))) 'запоминаем точки Y
+                                                                xPosDbl = CDbl(Trim(line.Substring(xPos, length))) 'запоминаем точки X
+                                                                yPosDbl = CDbl(Trim(line.Substring(yPos, length))) 'запоминаем точки Y
                                                                 e = -1
                                                             Catch ex As InvalidCastException
                                                                 e = 0
                                                             End Try
                                                             Try
-                                                                zPosDbl = CDbl(Trim(line.Substring(zPos, 16))) 'запоминаем точки Z
+                                                                zPosDbl = CDbl(Trim(line.Substring(zPos, length))) 'запоминаем точки Z
                                                                 z = -1
                                                             Catch ex As InvalidCastException
                                                                 z = 0
@@ -871,12 +866,12 @@ Public Class Commands
                                                                     objId = CgptColl.Add(New Point3d(xPosDbl, yPosDbl, 0), True)
                                                                     Dim cgPt As CogoPoint = objId.GetObject(OpenMode.ForWrite)
                                                                     If z = -1 Then
-                                                                        cgPt.Elevation = CDbl(Trim(line.Substring(zPos, 16)))
+                                                                        cgPt.Elevation = CDbl(Trim(line.Substring(zPos, length)))
                                                                     Else
                                                                         cgPt.Elevation = Double.NaN
                                                                     End If
 
-                                                                    cgPt.RawDescription = jobTnB.ToUpper 'RawDescription = имяКодаТочки_имяСтанции
+                                                                    cgPt.RawDescription = ptName.ToUpper 'RawDescription = имяКодаТочки_имяСтанции
                                                                     cgPt.LabelStyleId = labelStyleId
                                                                     userPtNumbers.Add(cgPt.PointNumber)
                                                                     trans4.Commit()
@@ -884,21 +879,21 @@ Public Class Commands
                                                             End If
                                                         End If
                                                     Case surveyPt 'Чтение базовых точек 08TP
-                                                        jobTnB = Trim(line.Substring(4, 16)) 'запоминаем имя точки
+                                                        ptName = Trim(line.Substring(namePos, length)) 'запоминаем имя точки
                                                         Try
-                                                            xPosDbl = CDbl(Trim(line.Substring(xPos, 16))) 'запоминаем базовой точки X
-                                                            yPosDbl = CDbl(Trim(line.Substring(yPos, 16))) 'запоминаем базовой точки Y
+                                                            xPosDbl = CDbl(Trim(line.Substring(xPos, length))) 'запоминаем базовой точки X
+                                                            yPosDbl = CDbl(Trim(line.Substring(yPos, length))) 'запоминаем базовой точки Y
                                                             eih = -1
                                                         Catch ex As InvalidCastException
                                                             eih = 0
                                                         End Try
                                                         Try
-                                                            zPosDbl = CDbl(Trim(line.Substring(zPos, 16))) 'запоминаем базовой точки Z
+                                                            zPosDbl = CDbl(Trim(line.Substring(zPos, length))) 'запоминаем базовой точки Z
                                                             z = -1
                                                         Catch ex As InvalidCastException
                                                             z = 0
                                                         End Try
-                                                        Dim rawPtCod As String = Trim(line.Substring(ptCodePos, 16)) 'запоминаем имя кода базовой точки
+                                                        Dim rawPtCode As String = Trim(line.Substring(ptCodePos, length)) 'запоминаем имя кода базовой точки
 
                                                         'Create a the point 
                                                         If eih = -1 Then
@@ -908,15 +903,15 @@ Public Class Commands
                                                                 objId = CgptColl.Add(New Point3d(xPosDbl, yPosDbl, 0), True)
                                                                 Dim cgPt As CogoPoint = objId.GetObject(OpenMode.ForWrite)
                                                                 If z = -1 Then
-                                                                    cgPt.Elevation = CDbl(Trim(line.Substring(zPos, 16)))
+                                                                    cgPt.Elevation = CDbl(Trim(line.Substring(zPos, length)))
                                                                 Else
                                                                     cgPt.Elevation = Double.NaN
                                                                 End If
 
-                                                                If rawPtCod.Length = 0 Then
-                                                                    cgPt.RawDescription = jobTnB.ToUpper 'имя точки остаётся RawName
+                                                                If rawPtCode.Length = 0 Then
+                                                                    cgPt.RawDescription = ptName.ToUpper 'имя точки остаётся RawName
                                                                 Else
-                                                                    cgPt.RawDescription = (rawPtCod & "_" & jobTnB).ToUpper 'RawDescription = имяКодаТочки_имяСтанции
+                                                                    cgPt.RawDescription = (rawPtCode & "_" & ptName).ToUpper 'RawDescription = имяКодаТочки_имяСтанции
                                                                 End If
                                                                 cgPt.LabelStyleId = labelStyleId
                                                                 surveyPtNumbers.Add(cgPt.PointNumber)
@@ -967,9 +962,9 @@ Public Class Commands
                                         End Using
                                     End If
                                     If userPtNumbers.Count > 0 Then
-                                        Dim ptsGrIdStationPt As ObjectId = GetPointGroup(fullJobName, PointType.UserInput)
+                                        Dim ptsGrIdUserPt As ObjectId = GetPointGroup(fullJobName, PointType.UserInput)
                                         Using tran As Transaction = db.TransactionManager.StartTransaction
-                                            Dim userPtsGroup As PointGroup = ptsGrIdStationPt.GetObject(OpenMode.ForRead)
+                                            Dim userPtsGroup As PointGroup = ptsGrIdUserPt.GetObject(OpenMode.ForRead)
                                             userPtNumbers.AddRange(userPtsGroup.GetPointNumbers.ToList)
                                             Dim userPtsGroupStr As String = EnumerationToRanges(userPtNumbers)
                                             Dim valUserQuery As New StandardPointGroupQuery With {.IncludeNumbers = userPtsGroupStr}
@@ -987,10 +982,10 @@ Public Class Commands
                                             Dim svPtsGroup As PointGroup = ptsGrIdSurveyPt.GetObject(OpenMode.ForRead)
                                             surveyPtNumbers.AddRange(svPtsGroup.GetPointNumbers.ToList)
                                             Dim svPtsGroupStr As String = EnumerationToRanges(surveyPtNumbers)
-                                            Dim valSurveyPtsQuety As New StandardPointGroupQuery With {.IncludeNumbers = svPtsGroupStr}
+                                            Dim valSurveyPtsQuery As New StandardPointGroupQuery With {.IncludeNumbers = svPtsGroupStr}
                                             With svPtsGroup
                                                 .UpgradeOpen()
-                                                .SetQuery(valSurveyPtsQuety)
+                                                .SetQuery(valSurveyPtsQuery)
                                                 .Update()
                                             End With
                                             tran.Commit()
@@ -1051,7 +1046,6 @@ Public Class Commands
         ptGroupName = Nothing 'перед запуском процедуры
         Dim msgText As String = Nothing
         Dim selectedPoints As List(Of UInteger) = Nothing 'выбранные точки
-        Dim allPointsGroupId As UInteger = 0
         Try
             Using doc.LockDocument
                 If civilDoc.CogoPoints.Count = 0 Then
@@ -1064,8 +1058,8 @@ Public Class Commands
                 End If
 
                 Using tran As Transaction = db.TransactionManager.StartTransaction
-                    Dim alPt As PointGroup = civilDoc.PointGroups.AllPointsPointGroupId.GetObject(OpenMode.ForRead)
-                    allPtsGrName = alPt.Name
+                    Dim allPtsGroup As PointGroup = civilDoc.PointGroups.AllPointsPointGroupId.GetObject(OpenMode.ForRead)
+                    allPtsGrName = allPtsGroup.Name
                     tran.Commit()
                 End Using
 
